@@ -7,7 +7,7 @@ Partial Public Class MainForm
 
 	''' <summary>
 	''' Sets the window title, applies the trial check, then loads servers and settings from the
-	''' root/cimv2/MibeNex WMI namespace, creating it when it is absent.
+	''' root/cimv2/SMSExpert WMI namespace, creating it when it is absent.
 	''' </summary>
 	Private Sub MibeNexInit()
 		Dim i As Integer
@@ -50,11 +50,11 @@ Partial Public Class MainForm
 		Try
 			WMIConnect = WMILocal.ConnectServer("", "root/cimv2")
 			WMIResults = WMIConnect.ExecQuery("Select * from __Namespace")
-			' rc stays 0 if no MibeNex namespace is listed or the connection throws, so both
+			' rc stays 0 if no SMSExpert namespace is listed or the connection throws, so both
 			' cases lead to creating the namespace below.
 			If WMIResults.count > 0 Then
 				for each WMIRow in WMIResults
-					if WMIRow.Name = "MibeNex" Then
+					if WMIRow.Name = "SMSExpert" Then
 						rc = 1
 					end if
 				next
@@ -64,16 +64,16 @@ Partial Public Class MainForm
 		End Try
 
 
-		'create MibeNex WMI space if not there
+		'create SMSExpert WMI space if not there
 		If rc = 0 Then
-			CreateX("MibeNex")
+			CreateX("SMSExpert")
 			CreateX("AppClasses")
 		Else
 			'if the class and tables are there, open them and fill up the collections
 			i = 0
 			Try
 
-				WMIConnect = WMILocal.ConnectServer("", "root/cimv2/MibeNex")
+				WMIConnect = WMILocal.ConnectServer("", "root/cimv2/SMSExpert")
 				WMIResults = WMIConnect.ExecQuery("Select * from ServerList")
 				If WMIResults.count > 0 Then
 					for each WMIRow in WMIResults
@@ -125,9 +125,9 @@ Partial Public Class MainForm
 
 				' Any failure above deletes FrameworkSettings and rebuilds it with defaults;
 				' values already read before the failure stay in effect.
-				WMIFrameworkSettings = GetObject("winmgmts://./root/cimv2/MibeNex:FrameworkSettings")
+				WMIFrameworkSettings = GetObject("winmgmts://./root/cimv2/SMSExpert:FrameworkSettings")
 				WMIFrameworkSettings.Delete_
-				WbemObjectPathIn = getobject("Winmgmts:root\cimv2\mibenex")
+				WbemObjectPathIn = getobject("Winmgmts:root\cimv2\smsexpert")
 				WbemObjectPathInx32 = WbemObjectPathIn.Get()
 				WbemObjectPathInx32.Path_.Class = "FrameworkSettings"
 				WbemObjectPathInx32.Properties_.add("ID", wbemCimtypeUint32)

@@ -255,7 +255,7 @@ Partial Public Class MainForm
                                 Dim blnMoreData As Boolean = True
 
                                 WriteStatus("Database located.  Retrieving class key for " & ClassNameTextBox.Text & ".")
-                                objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                 ' A FrameworkSettings instance, with ID fixed at 1, records the
                                 ' server, database, SQL login and security mode in use for this
                                 ' run.
@@ -348,7 +348,7 @@ Partial Public Class MainForm
                                     End If
 
                                     'Retrieve Nett Framework location object and assign values
-                                    objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                    objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                     ' The discovered name and site code are stored upper-cased as
                                     ' a ServerList instance. A failure in this write also lands in
                                     ' the Catch, so the server is reported and handled as a failed
@@ -420,7 +420,7 @@ Partial Public Class MainForm
 
                                 If vConnectID <> 2 Then
                                     WriteStatus("Retrieving class key for " & ClassNameTextBox.Text & ".")
-                                    objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                    objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                     objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
                                     objPleaseWait.ID = 1
                                     objPleaseWait.PrimaryServer = vServerName.ToUpper
@@ -499,7 +499,7 @@ Partial Public Class MainForm
                                 End If
 
                                 'Retrieve Nett Framework location object and assign values
-                                objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                 objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
                                 objPleaseWait.Name = vServerName.ToUpper
                                 objPleaseWait.SiteCode = vServerSiteCode.ToUpper
@@ -577,7 +577,7 @@ Partial Public Class MainForm
                                 gPrimaryServer = vServerName.ToUpper
 
                                 'Retrieve Nett Framework location object and assign values
-                                objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                 objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
                                 objPleaseWait.ID = 1
                                 objPleaseWait.PrimaryServer = vServerName.ToUpper
@@ -675,7 +675,7 @@ Partial Public Class MainForm
                                         Next objProvider
                                     End If
                                     'Retrieve Nett Framework location object and assign values
-                                    objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                    objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                     objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
                                     objPleaseWait.Name = vServerName.ToUpper
                                     objPleaseWait.SiteCode = vServerSiteCode.ToUpper
@@ -746,7 +746,7 @@ Partial Public Class MainForm
                                     Dim blnMoreData As Boolean = True
 
                                     'Retrieve Nett Framework location object and assign values
-                                    objNameSpace = GetObject("Winmgmts:root\cimv2\mibenex")
+                                    objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
                                     objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
                                     objPleaseWait.ID = 1
                                     objPleaseWait.PrimaryServer = vServerName.ToUpper

@@ -73,6 +73,50 @@ Partial Public Class MainForm
         GetLogin = LoginResult
     End Function
 
+    ''' <summary>
+    ''' Returns the site database name of the server's site, or "Failure" on any error.
+    ''' </summary>
+    Private Function GetDBName(ByVal servername As String) As String
+        Try
+            GetDBName = GetSiteDefinition(servername).SQLDatabaseName
+        Catch ex As Exception
+            GetDBName = ""
+        End Try
+        If Len(GetDBName) = 0 Then GetDBName = "Failure"
+    End Function
+
+    ''' <summary>
+    ''' Returns the SQL Server host of the server's site, or "Failure" on any error.
+    ''' </summary>
+    Private Function GetSQLServer(ByVal servername As String) As String
+        Try
+            GetSQLServer = GetSiteDefinition(servername).SQLServerName
+        Catch ex As Exception
+            GetSQLServer = ""
+        End Try
+        If Len(GetSQLServer) = 0 Then GetSQLServer = "Failure"
+    End Function
+
+    ''' <summary>
+    ''' Reads the site code from root/sms on the server, then the SMS_SCI_SiteDefinition of that
+    ''' site from root/sms/site_ and the site code. Throws when either cannot be read.
+    ''' </summary>
+    Private Function GetSiteDefinition(ByVal servername As String) As Object
+        Dim wmiLocator, sMyConn, obj
+        Dim sitecode As String = ""
+
+        wmiLocator = CreateObject("WbemScripting.SWbemLocator")
+        sMyConn = wmiLocator.ConnectServer(servername, "root/sms")
+        For Each obj In sMyConn.ExecQuery("Select * from sms_providerlocation")
+            sitecode = obj.SiteCode
+        Next
+        sMyConn = wmiLocator.ConnectServer(servername, "root/sms/site_" & sitecode)
+        GetSiteDefinition = Nothing
+        For Each obj In sMyConn.ExecQuery("Select * from SMS_SCI_SiteDefinition where SiteCode = '" & sitecode & "'")
+            GetSiteDefinition = obj
+        Next
+    End Function
+
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         '-- On click of "Clear Messages" button, clear the message texts.
@@ -255,9 +299,9 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub SMSXLink_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles SMSXLink.LinkClicked
+    Private Sub SMSXLink_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles TORDAVIKLink.LinkClicked
 
-        SMSXLink.LinkVisited = True
+        TORDAVIKLink.LinkVisited = True
         System.Diagnostics.Process.Start("http://www.toolsite.example")
 
     End Sub
