@@ -107,6 +107,8 @@ Partial Public Class MainForm
                 i = 0
                 vReturn = 0
                 ErrorOccured = False
+                ' The single-class reports name the typed class; the list branches set it per item.
+                vClass = ClassNameTextBox.Text
                 'Execute SQL cleanup with Client initiated single class removal and single server
                 If rbClassSelectSingle.Checked And rbServerSelectSingle.Checked Then
                     vConnectID = 0

@@ -85,11 +85,10 @@ Public Class ServerListTests
     Public Shared Sub SampleToolsLinkOpensTheVendorAddress()
         Dim main As MainForm = StartMain()
         Dim link As LinkLabel = Find(Of LinkLabel)(main, "TORDAVIKLink")
-        Dim opened As Exception = Nothing
         Try
             GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(link, {New LinkLabelLinkClickedEventArgs(link.Links(0))})
-        Catch ex As Reflection.TargetInvocationException
-            opened = ex.InnerException
+        Catch ex As Reflection.TargetInvocationException When TypeOf ex.InnerException Is ComponentModel.Win32Exception
+            ' Mono's Process.Start hands a URL to no browser on this machine (see README).
         End Try
         Check(link.LinkVisited, "the link handled and marked visited")
     End Sub

@@ -61,10 +61,6 @@ Public Class SqlJobsTests
     Public Shared Sub WrongLoginFallsThroughToTheDialogAgain()
         Dim main As MainForm = LayOutSite()
         Dialogs.OnLogin = Sub(login)
-                              Dialogs.SqlLogin(login)
-                              If Dialogs.Logins = 1 Then Find(Of TextBox)(login, "TextBox3").Text = "wrong"
-                          End Sub
-        Dialogs.OnLogin = Sub(login)
                               If Dialogs.Logins = 1 Then
                                   Find(Of CheckBox)(login, "CheckBox1").Checked = True
                                   Find(Of TextBox)(login, "TextBox2").Text = SqlLogin
@@ -107,7 +103,7 @@ Public Class SqlJobsTests
         Find(Of TextBox)(main, "ClassNameTextBox").Text = "MICROSOFT|DISK|1.0"
         For Each server As Boolean In {True, False}
             Dim report As String = Proceed(main, True, server)
-            CheckContains(report, "Key: " & vbTab & " 42" & vbNewLine & "Site: " & vbTab & "SMS01-AB1")
+            CheckContains(report, "Class: " & vbTab & "MICROSOFT|DISK|1.0" & vbNewLine & "Key: " & vbTab & " 42" & vbNewLine & "Site: " & vbTab & "SMS01-AB1")
             CheckContains(report, "TEST run has successfully completed.")
         Next
         LoadClasses(main, "SMS01")
@@ -202,7 +198,8 @@ Public Class SqlJobsTests
         Dim report As String = Proceed(main, True, True, live:=True)
         CheckContains(report, "SMS_Executive has stopped on SMS01.  Restarting SMS_Executive.")
         CheckContains(report, "SMS_Executive has started on SMS01.")
-        CheckContains(ReadClass("SMS01", "root/cimv2", "win32_service"), "State=Running")
+        Dim service As String = ReadClass("SMS01", "root/cimv2", "win32_service")
+        Check(service.IndexOf("[instance]") = service.LastIndexOf("[instance]") AndAlso service.Contains("State=Running"), "one SMS_Executive instance, running again:" & vbLf & service)
     End Sub
 
 End Class

@@ -264,6 +264,7 @@ Namespace Global.SiteSweep
                     current = Nothing
                 ElseIf text = "[instance]" Then
                     current = wmiClass.SpawnInstance_()
+                    current.origin = wmiClass.loaded.Count
                     wmiClass.loaded.Add(current)
                 ElseIf text.Contains("=") AndAlso Not text.StartsWith("#") Then
                     Dim name As String = text.Substring(0, text.IndexOf("=")).Trim()
@@ -280,6 +281,8 @@ Namespace Global.SiteSweep
         End Function
 
         Private ReadOnly loaded As New List(Of SWbemObject)
+        ''' <summary>Where an instance read from its file stood there; a class without keys finds it so.</summary>
+        Private origin As Integer = -1
 
         ''' <summary>The instances of this class (for __Namespace, the child namespaces).</summary>
         Friend Function Instances() As List(Of SWbemObject)
@@ -345,8 +348,14 @@ Namespace Global.SiteSweep
             Else
                 stored = Load(services, ClassName)
                 Dim keys As Dictionary(Of String, Object) = KeyValues()
-                If keys.Count > 0 Then stored.loaded.RemoveAll(Function(o) o.Matches(keys))
-                stored.loaded.Add(Me)
+                If keys.Count > 0 Then
+                    stored.loaded.RemoveAll(Function(o) o.Matches(keys))
+                    stored.loaded.Add(Me)
+                ElseIf origin >= 0 Then
+                    stored.loaded(origin) = Me
+                Else
+                    stored.loaded.Add(Me)
+                End If
             End If
             stored.Save()
             Return Path_
@@ -360,7 +369,11 @@ Namespace Global.SiteSweep
             Else
                 Dim stored As SWbemObject = Load(services, ClassName)
                 Dim keys As Dictionary(Of String, Object) = KeyValues()
-                If stored.loaded.RemoveAll(Function(o) o.Matches(keys)) = 0 Then Throw WmiError("Not found")
+                If keys.Count = 0 AndAlso origin >= 0 Then
+                    stored.loaded.RemoveAt(origin)
+                ElseIf keys.Count = 0 OrElse stored.loaded.RemoveAll(Function(o) o.Matches(keys)) = 0 Then
+                    Throw WmiError("Not found")
+                End If
                 stored.Save()
             End If
         End Sub
