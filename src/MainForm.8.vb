@@ -77,44 +77,41 @@ Partial Public Class MainForm
     ''' Returns the site database name of the server's site, or "Failure" on any error.
     ''' </summary>
     Private Function GetDBName(ByVal servername As String) As String
-        Try
-            GetDBName = GetSiteDefinition(servername).SQLDatabaseName
-        Catch ex As Exception
-            GetDBName = ""
-        End Try
-        If Len(GetDBName) = 0 Then GetDBName = "Failure"
+        Return GetSiteDefinitionValue(servername, Function(definition) definition.SQLDatabaseName)
     End Function
 
     ''' <summary>
     ''' Returns the SQL Server host of the server's site, or "Failure" on any error.
     ''' </summary>
     Private Function GetSQLServer(ByVal servername As String) As String
-        Try
-            GetSQLServer = GetSiteDefinition(servername).SQLServerName
-        Catch ex As Exception
-            GetSQLServer = ""
-        End Try
-        If Len(GetSQLServer) = 0 Then GetSQLServer = "Failure"
+        Return GetSiteDefinitionValue(servername, Function(definition) definition.SQLServerName)
     End Function
 
     ''' <summary>
     ''' Reads the site code from root/sms on the server, then the SMS_SCI_SiteDefinition of that
-    ''' site from root/sms/site_ and the site code. Throws when either cannot be read.
+    ''' site from root/sms/site_ and the site code, and returns what read takes from it; "Failure"
+    ''' when any of it cannot be read or the value is empty.
     ''' </summary>
-    Private Function GetSiteDefinition(ByVal servername As String) As Object
+    Private Function GetSiteDefinitionValue(ByVal servername As String, ByVal read As Func(Of Object, Object)) As String
         Dim wmiLocator, sMyConn, obj
+        Dim definition As Object = Nothing
         Dim sitecode As String = ""
 
-        wmiLocator = CreateObject("WbemScripting.SWbemLocator")
-        sMyConn = wmiLocator.ConnectServer(servername, "root/sms")
-        For Each obj In sMyConn.ExecQuery("Select * from sms_providerlocation")
-            sitecode = obj.SiteCode
-        Next
-        sMyConn = wmiLocator.ConnectServer(servername, "root/sms/site_" & sitecode)
-        GetSiteDefinition = Nothing
-        For Each obj In sMyConn.ExecQuery("Select * from SMS_SCI_SiteDefinition where SiteCode = '" & sitecode & "'")
-            GetSiteDefinition = obj
-        Next
+        Try
+            wmiLocator = CreateObject("WbemScripting.SWbemLocator")
+            sMyConn = wmiLocator.ConnectServer(servername, "root/sms")
+            For Each obj In sMyConn.ExecQuery("Select * from sms_providerlocation")
+                sitecode = obj.SiteCode
+            Next
+            sMyConn = wmiLocator.ConnectServer(servername, "root/sms/site_" & sitecode)
+            For Each obj In sMyConn.ExecQuery("Select * from SMS_SCI_SiteDefinition where SiteCode = '" & sitecode & "'")
+                definition = obj
+            Next
+            GetSiteDefinitionValue = CStr(read(definition))
+        Catch ex As Exception
+            GetSiteDefinitionValue = ""
+        End Try
+        If Len(GetSiteDefinitionValue) = 0 Then GetSiteDefinitionValue = "Failure"
     End Function
 
 
