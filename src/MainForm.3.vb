@@ -39,7 +39,7 @@ Partial Public Class MainForm
 		'-----------
 
 		'initialize gServerNameArray
-		For Each n In gServerNameArray
+		For n = 0 To UBound(gServerNameArray)
 			gServerNameArray(n) = ""
 			gSiteCodeArray(n) = ""
 		Next n
@@ -123,10 +123,13 @@ Partial Public Class MainForm
 
 				WriteStatus("Reinitializing Framework Settings.")
 
-				' Any failure above deletes FrameworkSettings and rebuilds it with defaults;
-				' values already read before the failure stay in effect.
-				WMIFrameworkSettings = GetObject("winmgmts://./root/cimv2/SMSExpert:FrameworkSettings")
-				WMIFrameworkSettings.Delete_
+				' Any failure above deletes FrameworkSettings, when there is one, and rebuilds it
+				' with defaults; values already read before the failure stay in effect.
+				Try
+					WMIFrameworkSettings = GetObject("winmgmts://./root/cimv2/SMSExpert:FrameworkSettings")
+					WMIFrameworkSettings.Delete_
+				Catch ex As Exception
+				End Try
 				WbemObjectPathIn = getobject("Winmgmts:root\cimv2\smsexpert")
 				WbemObjectPathInx32 = WbemObjectPathIn.Get()
 				WbemObjectPathInx32.Path_.Class = "FrameworkSettings"

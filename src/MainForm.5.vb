@@ -201,9 +201,9 @@ Partial Public Class MainForm
                                     Case 3
                                         ' Cases 3 and 4 authenticate with gSQLID and gSQLPW, so
                                         ' the password is part of the connection text.
-                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & vDBName
+                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & vDBName
                                     Case 4
-                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & gAlternateDB
+                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & gAlternateDB
                                     Case Else
                                         vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & vDBName
                                         ' gAlternateDB holding the text "none" means no alternate
@@ -331,9 +331,12 @@ Partial Public Class MainForm
 
                         If ErrorOccured Then
 
-                            ' vConnectID starts at 0 for each server. The previous server left it
-                            ' at 1 or 2, either of which would skip the connection loop.
+                            ' vConnectID, vReturn and the site code start afresh for each server.
+                            ' The previous server's values would skip the connection loop, skip
+                            ' this server after a failed lookup, or name the wrong site.
                             vConnectID = 0
+                            vReturn = 0
+                            vServerSiteCode = Nothing
                             vInt = Array.IndexOf(gServerNameArray, vServerName)
                             If vInt <> -1 Then
                                 vServerSiteCode = gSiteCodeArray(vInt)
@@ -391,9 +394,9 @@ Partial Public Class MainForm
                                         Case 2
                                             vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & gAlternateDB
                                         Case 3
-                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & vDBName
+                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & vDBName
                                         Case 4
-                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & gAlternateDB
+                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & gAlternateDB
                                         Case Else
                                             vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & vDBName
                                             If gAlternateDB = "none" Then
@@ -539,9 +542,9 @@ Partial Public Class MainForm
                                     Case 2
                                         vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & gAlternateDB
                                     Case 3
-                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & vDBName
+                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & vDBName
                                     Case 4
-                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & gAlternateDB
+                                        vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & gAlternateDB
                                     Case Else
                                         vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & vDBName
                                         If gAlternateDB = "none" Then
@@ -662,6 +665,8 @@ Partial Public Class MainForm
 
                         If ErrorOccured Then
 
+                            vReturn = 0
+                            vServerSiteCode = Nothing
                             vInt = Array.IndexOf(gServerNameArray, vServerName)
                             If vInt <> -1 Then
                                 vServerSiteCode = gSiteCodeArray(vInt)
@@ -714,9 +719,9 @@ Partial Public Class MainForm
                                         Case 2
                                             vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & gAlternateDB
                                         Case 3
-                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & vDBName
+                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & vDBName
                                         Case 4
-                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & ";Initial Catalog=" & gAlternateDB
+                                            vConnect = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & vSQLServer & gInstance & ";Initial Catalog=" & gAlternateDB
                                         Case Else
                                             vConnect = "Data Source=" & vSQLServer & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & vDBName
                                             If gAlternateDB = "none" Then

@@ -78,6 +78,7 @@ Partial Public Class MainForm
             Catch ex As Exception
                 iStatus = 1
                 WriteStatus("Error connecting to " & Servername & ".")
+                Exit Sub
             End Try
 
             ' parentcode is set only when exactly one provider location answers. Otherwise it
@@ -107,9 +108,9 @@ Partial Public Class MainForm
                     ' upper-cased input is added. Every other server is walked in turn.
                     If sMyProviders.Count > 1 Then
                         For Each obj In sMyProviders
-                            ' This comparison is case-sensitive, unlike FindStringExact, so it
-                            ' relies on the site's ServerName being upper case.
-                            If obj.ServerName = Servername.ToUpper() Then
+                            ' Both names are upper-cased, so a site that reports its own server
+                            ' name in another case still matches and is not walked again.
+                            If UCase(obj.ServerName) = Servername.ToUpper() Then
                                 parentcode = obj.SiteCode
                                 childname = obj.ServerName
                                 ' FindStringExact ignores case. Names are listed in upper case, so
@@ -237,6 +238,7 @@ Partial Public Class MainForm
                     Try
                         wmiLocator = CreateObject("WbemScripting.SWbemLocator")
                         sMyConn = wmiLocator.ConnectServer(Servername, "root/sms")
+                        sMyProviders = sMyConn.ExecQuery("Select * from sms_providerlocation")
                     Catch ex As Exception
                         iStatus = 1
                     End Try
@@ -248,8 +250,6 @@ Partial Public Class MainForm
 
                         ' parentcode is taken only from a single provider location. Unlike the
                         ' recursive path, it is saved without upper-casing.
-                        sMyProviders = sMyConn.ExecQuery("Select * from sms_providerlocation")
-
                         If (sMyProviders.count = 1) Then
                             For Each obj In sMyProviders
                                 parentcode = obj.sitecode
@@ -290,11 +290,13 @@ Partial Public Class MainForm
         If ServerListBox.SelectedIndex <> -1 Then
             Dim tempitem = ServerListBox.Items.Item(ServerListBox.SelectedIndex)
             ' The store entry is addressed by its Name key, using the listed upper-case name that
-            ' was saved.
-            sMyCfg = GetObject("winmgmts://./root/cimv2/SMSExpert:ServerList.Name='" & tempitem & "'") 'gets the selected server's entry
-            ' The store entry is deleted before the list item, so if Delete_ throws, the list
-            ' still shows the server.
-            sMyCfg.Delete_()
+            ' was saved. A server listed without a store entry (a site with no sms_site rows in
+            ' Server_Recurse) has none to delete, and is still removed from the list.
+            Try
+                sMyCfg = GetObject("winmgmts://./root/cimv2/SMSExpert:ServerList.Name='" & tempitem & "'") 'gets the selected server's entry
+                sMyCfg.Delete_()
+            Catch ex As Exception
+            End Try
             ServerListBox.Items.RemoveAt(ServerListBox.SelectedIndex)
             If ServerListBox.Items.Count > 0 Then
                 ' Selecting the first item lets Remove be pressed again without reselecting.

@@ -57,12 +57,10 @@ Partial Public Class MainForm
                     ConnectionString = "Data Source=" & sqlserver & gInstance & ";Integrated Security=SSPI;Initial Catalog=" & dbname
                 Case 2
                     ConnectionString = "Data Source=" & sqlserver & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & gAlternateDB
-                ' Unlike the Windows-login cases, the SQL-login strings do not append gInstance to
-                ' the server.
                 Case 3
-                    ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & ";Initial Catalog=" & dbname
+                    ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & gInstance & ";Initial Catalog=" & dbname
                 Case 4
-                    ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & ";Initial Catalog=" & gAlternateDB
+                    ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & gInstance & ";Initial Catalog=" & gAlternateDB
                 ' After the four automatic tries fail, the user is prompted. pbindStatus is set
                 ' back to 1 and then incremented below, so the case 1 string is tried now and
                 ' cases 2 to 4 follow on the next passes.
@@ -143,7 +141,7 @@ Partial Public Class MainForm
                 ' are kept. RowCounter counts all such rows.
                 Do While reader.Read()
 
-                    rowdata = Trim(reader(0)) 'the first field should alway be groupname
+                    rowdata = Trim(reader(0).ToString) 'the first field should alway be groupname
 
                     'If rowdata has length, then a row has been returned that has data in its first field
                     If Not reader.IsDBNull(0) And rowdata.Length > 0 Then
@@ -391,6 +389,7 @@ Partial Public Class MainForm
             Else
 
                 WriteStatus("No Data for that ClassID could be retrieved.")
+                connection.Dispose()
 
             End If
 
@@ -484,9 +483,9 @@ Partial Public Class MainForm
                         Case 2
                             ConnectionString = "Data Source=" & sqlserver & gInstance & ";Integrated Security=SSPI;" & "Initial Catalog=" & gAlternateDB
                         Case 3
-                            ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & ";Initial Catalog=" & dbname
+                            ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & gInstance & ";Initial Catalog=" & dbname
                         Case 4
-                            ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & ";Initial Catalog=" & gAlternateDB
+                            ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & gInstance & ";Initial Catalog=" & gAlternateDB
                         Case Else
 
                             ConnectionString = "Data Source=" & sqlserver & gInstance & ";Integrated Security=SSPI;Initial Catalog=" & dbname
@@ -560,7 +559,7 @@ Partial Public Class MainForm
 
                         Do While reader.Read()
 
-                            rowdata = Trim(reader(0)) 'the first field should alway be groupname
+                            rowdata = Trim(reader(0).ToString) 'the first field should alway be groupname
 
                             'If rowdata has length, then a row has been returned that has data in its first field
                             If Not reader.IsDBNull(0) And rowdata.Length > 0 And rowdata <> "System" And rowdata <> "Workstation Status" Then

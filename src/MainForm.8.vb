@@ -170,9 +170,10 @@ Partial Public Class MainForm
         Dim leave As Boolean = False
         Dim svcObj As Object
         Dim newstate As String
+        Dim returnCode As Integer
 
-        ' Any exception is returned as its message text, so callers must compare the result to the
-        ' exact literal "Success".
+        ' Any exception, and a refused stop, is returned as its message text, so callers must
+        ' compare the result to the exact literal "Success".
         Try
             '-- Get server name without the NetBIOS domain.
             If servername.IndexOf("\") > 0 Then
@@ -187,8 +188,9 @@ Partial Public Class MainForm
 
             WriteStatus("Stopping SMS_Executive service on " + servername + ".")
 
-            '-- Stop the service.
-            svcObj.stopservice()
+            '-- Stop the service. A refused stop (return code other than 0) is reported as an error.
+            returnCode = svcObj.stopservice()
+            If returnCode <> 0 Then Throw New Exception("The stop request returned error code " & returnCode & ".")
 
             ' The loop has no delay and no limit. It ends only when the state leaves "Stop
             ' Pending" or a WMI call throws.
@@ -229,6 +231,7 @@ Partial Public Class MainForm
         Dim leave As Boolean = False
         Dim svcObj As Object
         Dim newstate As String
+        Dim returnCode As Integer
 
         Try
             '-- Get server name without the NetBIOS domain name.
@@ -241,8 +244,9 @@ Partial Public Class MainForm
 
             WriteStatus("Starting SMS_Executive service on " + servername + ".")
 
-            '-- Start the service.
-            svcObj.startservice()
+            '-- Start the service. A refused start (return code other than 0) is reported as an error.
+            returnCode = svcObj.startservice()
+            If returnCode <> 0 Then Throw New Exception("The start request returned error code " & returnCode & ".")
 
             ' Same polling as in StopService: no delay or limit, and it ends only when the state
             ' leaves "Start Pending" or a call throws.

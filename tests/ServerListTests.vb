@@ -38,12 +38,17 @@ Public Class ServerListTests
         CheckContains(Status(main), "sms01 already exists in the server list.")
         Add(main, "NOWHERE")
         CheckContains(Status(main), "Error connecting to NOWHERE.  Server may be unavailable, or a Secondary site.")
+        ' A reachable server whose provider query fails.
+        Directory.CreateDirectory(Path.Combine(Root, "wmi", "BROKEN", "root", "sms"))
+        Add(main, "BROKEN")
+        CheckContains(Status(main), "Error connecting to BROKEN.  Server may be unavailable, or a Secondary site.")
         Check(Listed(main) = "SMS01", "only SMS01 listed")
     End Sub
 
     Public Shared Sub AddAllServersUnderASite()
         LayOutSiteServer("CEN", "CEN")
-        WriteClass("CEN", "root/sms/site_CEN", "sms_site", "ServerName=CEN;SiteCode=CEN", "ServerName=PRI;SiteCode=P01")
+        ' The central site reports its own server in lower case.
+        WriteClass("CEN", "root/sms/site_CEN", "sms_site", "ServerName=cen;SiteCode=CEN", "ServerName=PRI;SiteCode=P01")
         LayOutSiteServer("PRI", "P01")
         Dim main As MainForm = MultipleServers()
         Find(Of CheckBox)(main, "CheckBox4").Checked = True
@@ -53,6 +58,12 @@ Public Class ServerListTests
         CheckContains(stored, "Name=CEN" & vbLf & "SiteCode=CEN")
         CheckContains(stored, "Name=PRI" & vbLf & "SiteCode=P01")
         Check(Not Find(Of CheckBox)(main, "CheckBox4").Checked, "the box unticked after the walk")
+        ' A reachable server whose provider query fails ends the walk with its status line.
+        Directory.CreateDirectory(Path.Combine(Root, "wmi", "BROKEN", "root", "sms"))
+        Find(Of CheckBox)(main, "CheckBox4").Checked = True
+        Add(main, "BROKEN")
+        CheckContains(Status(main), "Error connecting to BROKEN.")
+        Check(Listed(main) = "CEN,PRI" AndAlso Find(Of GroupBox)(main, "GroupBox1").Enabled, "nothing added and the form enabled again")
     End Sub
 
     Public Shared Sub RemoveAndClearServers()
@@ -65,6 +76,14 @@ Public Class ServerListTests
         Click(main, "RemServer")
         Check(Listed(main) = "SMS01", "SMS02 removed from the list")
         CheckLacks(ReadClass("localhost", "root/cimv2/SMSExpert", "ServerList"), "SMS02")
+        ' A site without sms_site rows is listed by the walk but never saved.
+        LayOutSiteServer("LONE", "L01")
+        WriteClass("LONE", "root/sms/site_L01", "sms_site")
+        Find(Of CheckBox)(main, "CheckBox4").Checked = True
+        Add(main, "LONE")
+        Find(Of ListBox)(main, "ServerListBox").SelectedItem = "LONE"
+        Click(main, "RemServer")
+        Check(Listed(main) = "SMS01", "LONE removed from the list")
         Click(main, "ClearServer")
         Check(Listed(main) = "", "an empty list")
         CheckContains(Status(main), "The Server List has been cleared.")

@@ -96,6 +96,8 @@ Public Class SqlJobsTests
     Public Shared Sub TestRunInAllFourModes()
         Dim main As MainForm = LayOutSite()
         Find(Of RadioButton)(main, "rbServerSelectList").Checked = True
+        ' A stored server that is unreachable today comes first; SMS01 is still swept.
+        Find(Of ListBox)(main, "ServerListBox").Items.Add("GONE")
         Find(Of TextBox)(main, "ServerNameTextBox").Text = "SMS01"
         Click(main, "AddServer")
         Find(Of TextBox)(main, "ServerNameTextBox").Text = "SMS01"
@@ -200,6 +202,15 @@ Public Class SqlJobsTests
         CheckContains(report, "SMS_Executive has started on SMS01.")
         Dim service As String = ReadClass("SMS01", "root/cimv2", "win32_service")
         Check(service.IndexOf("[instance]") = service.LastIndexOf("[instance]") AndAlso service.Contains("State=Running"), "one SMS_Executive instance, running again:" & vbLf & service)
+        ' A service that refuses to stop, then one that refuses to start.
+        WriteClass("SMS01", "root/cimv2", "win32_service", "Name=SMS_Executive;State=Running;AcceptStop=False")
+        Dialogs.Answers.Enqueue("Yes")
+        report = Proceed(main, True, True, live:=True)
+        CheckContains(report, "The following error occured while stopping SMS_Executive on SMS01." & vbCrLf & "The stop request returned error code 5.")
+        WriteClass("SMS01", "root/cimv2", "win32_service", "Name=SMS_Executive;State=Running;StartMode=Disabled")
+        Dialogs.Answers.Enqueue("Yes")
+        report = Proceed(main, True, True, live:=True)
+        CheckContains(report, "The following error occured while starting SMS_Executive on SMS01." & vbCrLf & "The start request returned error code 14.")
     End Sub
 
 End Class

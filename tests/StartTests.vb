@@ -50,6 +50,11 @@ Public Class StartTests
         Dim main As MainForm = StartMain()
         CheckContains(Status(main), "Reinitializing Framework Settings.")
         CheckContains(ReadClass("localhost", "root/cimv2/SMSExpert", "FrameworkSettings"), "PrimaryServer=" & vbLf)
+        ' A store without the FrameworkSettings class gets it back.
+        File.Delete(Path.Combine(Root, "wmi", "localhost", "root", "cimv2", "SMSExpert", "FrameworkSettings.txt"))
+        main = StartMain()
+        CheckContains(Status(main), "Reinitializing Framework Settings.")
+        CheckContains(ReadClass("localhost", "root/cimv2/SMSExpert", "FrameworkSettings"), "ID=1")
     End Sub
 
 End Class

@@ -393,12 +393,19 @@ Namespace Global.SiteSweep
             File.WriteAllLines(FilePath, lines)
         End Sub
 
-        ''' <summary>win32_service: the service stops, and a fresh GetObject reads the new State.</summary>
+        ''' <summary>
+        ''' win32_service: the service stops, and a fresh GetObject reads the new State. As on
+        ''' Windows, a service whose AcceptStop is False answers 5 (it cannot accept the control).
+        ''' </summary>
         Public Function StopService() As Integer
+            If String.Equals(CStr(Value("AcceptStop")), "False", StringComparison.OrdinalIgnoreCase) Then Return 5
             Return ChangeState("Stopped")
         End Function
 
+        ''' <summary>A service whose StartMode is Disabled answers 14; a running one, 10.</summary>
         Public Function StartService() As Integer
+            If String.Equals(CStr(Value("StartMode")), "Disabled", StringComparison.OrdinalIgnoreCase) Then Return 14
+            If CStr(Value("State")) = "Running" Then Return 10
             Return ChangeState("Running")
         End Function
 
