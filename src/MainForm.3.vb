@@ -89,6 +89,11 @@ Partial Public Class MainForm
                         ' stored; i counts only stored rows, so the arrays stay packed from index
                         ' 0.
                         If SiteCode <> "???" Then
+                            ' The arrays grow when more servers are stored than their 31 places.
+                            If i > UBound(gServerNameArray) Then
+                                ReDim Preserve gServerNameArray(i)
+                                ReDim Preserve gSiteCodeArray(i)
+                            End If
                             gServerNameArray(i) = ServerName
                             gSiteCodeArray(i) = SiteCode
 

@@ -26,7 +26,8 @@ Public Class StartTests
     End Sub
 
     Public Shared Sub LaterStartLoadsServersAndSettings()
-        WriteClass("localhost", "root/cimv2/SMSExpert", "ServerList", "Name=SMS01;SiteCode=AB1", "Name=SMS02;SiteCode=???")
+        ' More servers than the site-code arrays first hold.
+        WriteClass("localhost", "root/cimv2/SMSExpert", "ServerList", {"Name=SMS01;SiteCode=AB1", "Name=SMS02;SiteCode=???"}.Concat(Enumerable.Range(3, 31).Select(Function(n) "Name=SMS" & n & ";SiteCode=S" & n)).ToArray())
         WriteClass("localhost", "root/cimv2/SMSExpert", "FrameworkSettings", "ID=1;PrimaryServer=SMS01;AlternateDB=SMS_OLD;AlternateSQLID=sweeper;UseSQLSecurity=True")
         LayOutSiteServer("SMS01", "AB1", "SMS_AB1")
         RunSql("SMS_AB1", "")
@@ -36,7 +37,7 @@ Public Class StartTests
                               Click(login, "Cancel_Button")
                           End Sub
         Dim main As MainForm = StartMain()
-        Check(String.Join(",", Find(Of ListBox)(main, "ServerListBox").Items.Cast(Of String)) = "SMS01,SMS02", "both stored servers listed")
+        Check(Find(Of ListBox)(main, "ServerListBox").Items.Count = 33, "all 33 stored servers listed")
         Check(Find(Of TextBox)(main, "QueryServer").Text = "SMS01" AndAlso Find(Of TextBox)(main, "ServerNameTextBox").Text = "SMS01", "the primary server in both boxes")
         Click(main, "SearchButton")
         ' The site code comes from the stored list, and the login offers the stored settings.
