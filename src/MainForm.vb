@@ -72,9 +72,8 @@ Partial Public Class MainForm
 
 #End Region
 
-    'MainForm.vb is inpartial which implies this file is a part 
-    'of same class where all global constants and variables are 
-    'defined
+    'MainForm is a partial class; this part holds the global
+    'constants and variables.
     Public Shared gInstance As String = ""
     Private gApplicationName As Object = "Site Sweeper"
     Private gMessage As String
