@@ -1,9 +1,9 @@
 Public Class Form7
-    Public Shared f1 As MainForm
+    Public Shared mainWindow As MainForm
     Private elapsed As Short = 0
 
     Private Sub beginLoadingComponents()
-        f1 = New MainForm
+        mainWindow = New MainForm
         Timer1.Enabled = True
 
         ProgressBar1.Visible = True
@@ -42,7 +42,7 @@ Public Class Form7
         Me.Visible = False
         ' This blocks until the main window closes, after which the hidden splash must end the
         ' application itself.
-        f1.ShowDialog()
+        mainWindow.ShowDialog()
         Application.Exit()
     End Sub
 End Class

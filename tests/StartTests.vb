@@ -13,10 +13,10 @@ Public Class StartTests
         Dim title As String = Nothing
         Dim closer As New Timer With {.Interval = 100}
         AddHandler closer.Tick, Sub()
-                                    If Form7.f1.Visible Then
+                                    If Form7.mainWindow.Visible Then
                                         closer.Stop()
-                                        title = Form7.f1.Text
-                                        Click(Form7.f1, "CloseButton")
+                                        title = Form7.mainWindow.Text
+                                        Click(Form7.mainWindow, "CloseButton")
                                     End If
                                 End Sub
         closer.Start()

@@ -130,9 +130,9 @@ Public Module TestRunner
         Dim ready As Button = Find(Of Button)(splash, "btnReady")
         WaitFor(Function() ready.Visible, "Ready!")
         splash.Hide()
-        Form7.f1.Show()
+        Form7.mainWindow.Show()
         Application.DoEvents()
-        Return Form7.f1
+        Return Form7.mainWindow
     End Function
 
     ' ---------- what the tests lay out ----------
