@@ -5,8 +5,6 @@ Imports System.Windows.Forms
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents SMSXLink As System.Windows.Forms.LinkLabel
-
     ' --------------------------
     ' PROPERTIES AND FUNCTIONS
     ' --------------------------
@@ -300,7 +298,7 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub SMSXLink_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles TORDAVIKLink.LinkClicked
+    Private Sub TORDAVIKLink_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles TORDAVIKLink.LinkClicked
 
         TORDAVIKLink.LinkVisited = True
         System.Diagnostics.Process.Start("http://www.toolsite.example")
