@@ -31,7 +31,6 @@ Partial Public Class MainForm
         Dim grpname As String
         Dim histtablename As String
         Dim tablealias As String
-        Dim sqlSvcObj
         Dim classlocator
         Dim pbindStatus As Object = 1
         Dim rowdata As String
@@ -410,7 +409,6 @@ Partial Public Class MainForm
         Dim dbname As String
         Dim connectionstatus As Integer = 0
         Dim grpclass As String
-        Dim sqlSvcObj
         Dim classlocator
         Dim pbindStatus
         Dim rowdata As String

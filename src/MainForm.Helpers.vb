@@ -19,12 +19,9 @@ Partial Public Class MainForm
 
         Dim LoginDialog As Login
         Dim LoginResult As String
-        Dim TStr As String
-        Dim BStr As String
 
         '-- Initialize local strings.
         LoginResult = ""
-        TStr = "" : BStr = ""
 
         '-- Instansiate form object.
         LoginDialog = New Login
@@ -131,9 +128,9 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Writes each outcome to the status log. Nothing meaningful is returned to the caller.
+    ''' Writes each outcome to the status log.
     ''' </summary>
-    Private Function BounceService(ByVal servicename As String, ByVal servername As String)
+    Private Sub BounceService(ByVal servicename As String, ByVal servername As String)
         '-- Used to stop and restart a service on the selected server.
 
         Dim Result As String
@@ -159,7 +156,7 @@ Partial Public Class MainForm
             WriteStatus("The following error occured while starting " + servicename + " on " + servername + "." & vbCrLf & Result & vbCrLf & "Please address the issue as soon as possible.")
         End If
 
-    End Function
+    End Sub
 
     Private Function StopService(ByVal servicename As String, ByVal servername As String) As String
         '-- Used to stop a service on the select server.
@@ -167,7 +164,6 @@ Partial Public Class MainForm
         Dim state As String = "Stop Pending"
         Dim leave As Boolean = False
         Dim svcObj As Object
-        Dim newstate As String
         Dim returnCode As Integer
 
         ' Any exception, and a refused stop, is returned as its message text, so callers must
@@ -213,11 +209,8 @@ Partial Public Class MainForm
             StopService = "Success"
 
         Catch ex As Exception
-            '-- Obtain the error message.
-            Dim ErrMessage As String = ex.Message
-
             '-- Send the error message to the user.
-            StopService = ErrMessage
+            StopService = ex.Message
 
         End Try
     End Function
@@ -228,7 +221,6 @@ Partial Public Class MainForm
         Dim state As String = "Start Pending"
         Dim leave As Boolean = False
         Dim svcObj As Object
-        Dim newstate As String
         Dim returnCode As Integer
 
         Try
@@ -265,11 +257,8 @@ Partial Public Class MainForm
             StartService = "Success"
 
         Catch ex As Exception
-            '-- Obtain the error message.
-            Dim ErrMessage As String = ex.Message
-
             '-- Send the error message to the user.
-            StartService = ErrMessage
+            StartService = ex.Message
 
         End Try
     End Function
@@ -279,11 +268,9 @@ Partial Public Class MainForm
     ''' line.
     ''' </summary>
     Private Sub WriteStatus(ByVal themessage As String)
-        Dim tempdate As DateTime
         Dim time As String
 
         '-- Set time variable to the system time.
-        tempdate = DateTime.Now
         ' TimeOfDay.ToString gives "hh:mm:ss" plus seven fraction digits, e.g. "14:03:27.1234567"
         ' (16 characters); dropping the last 8 leaves "14:03:27".
         time = System.DateTime.Now.TimeOfDay.ToString

@@ -76,7 +76,6 @@ Partial Public Class MainForm
             Try
                 sMyProviders = sMyConn.ExecQuery("Select * from sms_providerlocation")
             Catch ex As Exception
-                iStatus = 1
                 WriteStatus("Error connecting to " & Servername & ".")
                 Exit Sub
             End Try

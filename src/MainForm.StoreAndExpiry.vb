@@ -14,12 +14,11 @@ Partial Public Class MainForm
             Dim vNamespace As Object
             Dim vClassSet As Object
             Dim vInstance As Object
-            Dim vResult As Object
 
             vNameSpaces = vRoot.ConnectServer("", "root/cimv2")
             vNamespace = vNameSpaces.Get("__Namespace").SpawnInstance_()
             vNamespace.Name = "SMSExpert"
-            vResult = vNamespace.Put_()
+            vNamespace.Put_()
 
             vInstance = GetObject("Winmgmts:root\cimv2\smsexpert")
             vClassSet = vInstance.Get()
@@ -28,7 +27,7 @@ Partial Public Class MainForm
             vClassSet.Properties_.add("SiteCode", wbemCimtypeString)
             ' Name is the key, so ServerList holds one entry per server name.
             vClassSet.Properties_("Name").Qualifiers_.add("key", True)
-            vResult = vClassSet.Put_()
+            vClassSet.Put_()
 
             vClassSet = vInstance.Get()
             vClassSet.Path_.Class = "FrameworkSettings"
@@ -38,7 +37,7 @@ Partial Public Class MainForm
             vClassSet.Properties_.add("AlternateSQLID", wbemCimtypeString)
             vClassSet.Properties_.add("UseSQLSecurity", wbemCimtypeBoolean)
             vClassSet.Properties_("ID").Qualifiers_.add("key", True)
-            vResult = vClassSet.Put_()
+            vClassSet.Put_()
 
             ' A single default settings instance with ID 1, empty strings and SQL security off.
             vClassSet = vInstance.Get("FrameworkSettings").SpawnInstance_()
@@ -47,7 +46,7 @@ Partial Public Class MainForm
             vClassSet.AlternateDB = ""
             vClassSet.AlternateSQLID = ""
             vClassSet.UseSQLSecurity = False
-            vResult = vClassSet.Put_()
+            vClassSet.Put_()
         End If
     End Sub
 

@@ -12,7 +12,6 @@ Partial Public Class MainForm
         Dim modCount As Integer = 1
         Dim objLocator, objWSVC As Object
         Dim objNameSpace, objPleaseWait, objProvider As Object
-        Dim vPleaseWait As Object
         Dim vAlternateDB, vSQLServer As String
         Dim vInt, vConnectID As Integer
         Dim objSQL As SqlConnection
@@ -363,7 +362,7 @@ Partial Public Class MainForm
                                     ' If vServerSiteCode has never been assigned, ToUpper throws
                                     ' and the Catch treats the server as a failed lookup.
                                     objPleaseWait.SiteCode = vServerSiteCode.ToUpper
-                                    vPleaseWait = objPleaseWait.Put_
+                                    objPleaseWait.Put_()
                                     WriteStatus("Site Code " & vServerSiteCode & " has been retrieved for " & vServerName & ".")
                                 Catch ex As Exception
                                     WriteStatus("Site Code for " & vServerName & " could not be retrieved.  Either the server is unavailable, or a Secondary Site.")
@@ -508,7 +507,7 @@ Partial Public Class MainForm
                                 objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
                                 objPleaseWait.Name = vServerName.ToUpper
                                 objPleaseWait.SiteCode = vServerSiteCode.ToUpper
-                                vPleaseWait = objPleaseWait.Put_
+                                objPleaseWait.Put_()
                                 WriteStatus("Site Code " & vServerSiteCode & " has been retrieved for " & vServerName & ".")
 
                             Catch ex As Exception
@@ -518,7 +517,6 @@ Partial Public Class MainForm
                         End If
 
                         If vReturn = 0 Then
-                            vDBName = ""
                             vConnectID = 0
                             vDBName = GetDBName(vServerName)
                             If vDBName = "Failure" Then
@@ -686,7 +684,7 @@ Partial Public Class MainForm
                                     objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
                                     objPleaseWait.Name = vServerName.ToUpper
                                     objPleaseWait.SiteCode = vServerSiteCode.ToUpper
-                                    vPleaseWait = objPleaseWait.Put_
+                                    objPleaseWait.Put_()
                                     WriteStatus("Site Code " & vServerSiteCode & " has been retrieved for " & vServerName & ".")
                                 Catch ex As Exception
                                     WriteStatus("Site Code for " & vServerName & " could not be retrieved.  Either the server is unavailable, or a Secondary Site.")
@@ -695,7 +693,6 @@ Partial Public Class MainForm
                             End If
 
                             If vReturn = 0 Then
-                                vDBName = ""
                                 vConnectID = 0
                                 vDBName = GetDBName(vServerName)
                                 If vDBName = "Failure" Then
