@@ -11,7 +11,7 @@ Partial Public Class MainForm
         ' skips the later checks and all removal work.
         Dim modCount As Integer = 1
         Dim objLocator, objWSVC As Object
-        Dim objNameSpace, objPleaseWait, objProvider As Object
+        Dim objNameSpace, objInstance, objProvider As Object
         Dim vAlternateDB, vSQLServer As String
         Dim vInt, vConnectID As Integer
         Dim objSQL As SqlConnection
@@ -260,13 +260,13 @@ Partial Public Class MainForm
                                 ' A FrameworkSettings instance, with ID fixed at 1, records the
                                 ' server, database, SQL login and security mode in use for this
                                 ' run.
-                                objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
-                                objPleaseWait.ID = 1
-                                objPleaseWait.PrimaryServer = vServerName.ToUpper
-                                objPleaseWait.AlternateDB = vDBName
-                                objPleaseWait.AlternateSQLID = gSQLID
-                                objPleaseWait.UseSQLSecurity = gUseSQL
-                                objPleaseWait.Put_()
+                                objInstance = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
+                                objInstance.ID = 1
+                                objInstance.PrimaryServer = vServerName.ToUpper
+                                objInstance.AlternateDB = vDBName
+                                objInstance.AlternateSQLID = gSQLID
+                                objInstance.UseSQLSecurity = gUseSQL
+                                objInstance.Put_()
 
                                 While (blnMoreData)
                                     While (objDSReader.Read())
@@ -357,12 +357,12 @@ Partial Public Class MainForm
                                     ' a ServerList instance. A failure in this write also lands in
                                     ' the Catch, so the server is reported and handled as a failed
                                     ' lookup even when the site code was read.
-                                    objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
-                                    objPleaseWait.Name = vServerName.ToUpper
+                                    objInstance = objNameSpace.Get("ServerList").SpawnInstance_
+                                    objInstance.Name = vServerName.ToUpper
                                     ' If vServerSiteCode has never been assigned, ToUpper throws
                                     ' and the Catch treats the server as a failed lookup.
-                                    objPleaseWait.SiteCode = vServerSiteCode.ToUpper
-                                    objPleaseWait.Put_()
+                                    objInstance.SiteCode = vServerSiteCode.ToUpper
+                                    objInstance.Put_()
                                     WriteStatus("Site Code " & vServerSiteCode & " has been retrieved for " & vServerName & ".")
                                 Catch ex As Exception
                                     WriteStatus("Site Code for " & vServerName & " could not be retrieved.  Either the server is unavailable, or a Secondary Site.")
@@ -425,13 +425,13 @@ Partial Public Class MainForm
                                 If vConnectID <> 2 Then
                                     WriteStatus("Retrieving class key for " & ClassNameTextBox.Text & ".")
                                     objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
-                                    objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
-                                    objPleaseWait.ID = 1
-                                    objPleaseWait.PrimaryServer = vServerName.ToUpper
-                                    objPleaseWait.AlternateDB = vDBName
-                                    objPleaseWait.AlternateSQLID = gSQLID
-                                    objPleaseWait.UseSQLSecurity = gUseSQL
-                                    objPleaseWait.Put_()
+                                    objInstance = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
+                                    objInstance.ID = 1
+                                    objInstance.PrimaryServer = vServerName.ToUpper
+                                    objInstance.AlternateDB = vDBName
+                                    objInstance.AlternateSQLID = gSQLID
+                                    objInstance.UseSQLSecurity = gUseSQL
+                                    objInstance.Put_()
 
                                     Dim objGetClass As New SqlCommand("SELECT GroupKey FROM GroupMap where GroupClass = @GroupClass", objSQL)
                                     objGetClass.Parameters.AddWithValue("@GroupClass", ClassNameTextBox.Text)
@@ -504,10 +504,10 @@ Partial Public Class MainForm
 
                                 'Retrieve Nett Framework location object and assign values
                                 objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
-                                objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
-                                objPleaseWait.Name = vServerName.ToUpper
-                                objPleaseWait.SiteCode = vServerSiteCode.ToUpper
-                                objPleaseWait.Put_()
+                                objInstance = objNameSpace.Get("ServerList").SpawnInstance_
+                                objInstance.Name = vServerName.ToUpper
+                                objInstance.SiteCode = vServerSiteCode.ToUpper
+                                objInstance.Put_()
                                 WriteStatus("Site Code " & vServerSiteCode & " has been retrieved for " & vServerName & ".")
 
                             Catch ex As Exception
@@ -581,13 +581,13 @@ Partial Public Class MainForm
 
                                 'Retrieve Nett Framework location object and assign values
                                 objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
-                                objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
-                                objPleaseWait.ID = 1
-                                objPleaseWait.PrimaryServer = vServerName.ToUpper
-                                objPleaseWait.AlternateDB = vDBName
-                                objPleaseWait.AlternateSQLID = gSQLID
-                                objPleaseWait.UseSQLSecurity = gUseSQL
-                                objPleaseWait.Put_()
+                                objInstance = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
+                                objInstance.ID = 1
+                                objInstance.PrimaryServer = vServerName.ToUpper
+                                objInstance.AlternateDB = vDBName
+                                objInstance.AlternateSQLID = gSQLID
+                                objInstance.UseSQLSecurity = gUseSQL
+                                objInstance.Put_()
 
                                 'Loop through list of classes to send to Cleanup process
                                 For i = 0 To CheckedListBox1.Items.Count - 1
@@ -681,10 +681,10 @@ Partial Public Class MainForm
                                     End If
                                     'Retrieve Nett Framework location object and assign values
                                     objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
-                                    objPleaseWait = objNameSpace.Get("ServerList").SpawnInstance_
-                                    objPleaseWait.Name = vServerName.ToUpper
-                                    objPleaseWait.SiteCode = vServerSiteCode.ToUpper
-                                    objPleaseWait.Put_()
+                                    objInstance = objNameSpace.Get("ServerList").SpawnInstance_
+                                    objInstance.Name = vServerName.ToUpper
+                                    objInstance.SiteCode = vServerSiteCode.ToUpper
+                                    objInstance.Put_()
                                     WriteStatus("Site Code " & vServerSiteCode & " has been retrieved for " & vServerName & ".")
                                 Catch ex As Exception
                                     WriteStatus("Site Code for " & vServerName & " could not be retrieved.  Either the server is unavailable, or a Secondary Site.")
@@ -751,13 +751,13 @@ Partial Public Class MainForm
 
                                     'Retrieve Nett Framework location object and assign values
                                     objNameSpace = GetObject("Winmgmts:root\cimv2\smsexpert")
-                                    objPleaseWait = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
-                                    objPleaseWait.ID = 1
-                                    objPleaseWait.PrimaryServer = vServerName.ToUpper
-                                    objPleaseWait.AlternateDB = vDBName
-                                    objPleaseWait.AlternateSQLID = gSQLID
-                                    objPleaseWait.UseSQLSecurity = gUseSQL
-                                    objPleaseWait.Put_()
+                                    objInstance = objNameSpace.Get("FrameworkSettings").SpawnInstance_()
+                                    objInstance.ID = 1
+                                    objInstance.PrimaryServer = vServerName.ToUpper
+                                    objInstance.AlternateDB = vDBName
+                                    objInstance.AlternateSQLID = gSQLID
+                                    objInstance.UseSQLSecurity = gUseSQL
+                                    objInstance.Put_()
 
                                     'Loop through list of classes to send to Cleanup process
                                     For i = 0 To CheckedListBox1.Items.Count - 1
