@@ -31,8 +31,8 @@ Partial Public Class MainForm
         Dim grpname As String
         Dim histtablename As String
         Dim tablealias As String
-        Dim classlocator
-        Dim pbindStatus As Object = 1
+        Dim settingsInstance
+        Dim connectionAttempt As Object = 1
         Dim rowdata As String
         'SET WORKING CONSOLE TO READ FROM THE SERVER'S SQL CLIENT
         dbname = GetDBName(servername) 'Call common function GetDBName
@@ -46,12 +46,12 @@ Partial Public Class MainForm
         If sqlserver = "Failure" Then sqlserver = servername
 
         ' connectionstatus is 0 while not connected, 1 once a connection is open, and 2 when the
-        ' login prompt was cancelled. pbindStatus 1 to 4 tries Windows login on dbname, then on
-        ' gAlternateDB, then SQL login on each. The loop exits only on an open connection or a
+        ' login prompt was cancelled. connectionAttempt 1 to 4 tries Windows login on dbname, then
+        ' on gAlternateDB, then SQL login on each. The loop exits only on an open connection or a
         ' cancel.
         Do Until connectionstatus <> 0
 
-            Select Case pbindStatus
+            Select Case connectionAttempt
                 Case 1
                     ConnectionString = "Data Source=" & sqlserver & gInstance & ";Integrated Security=SSPI;Initial Catalog=" & dbname
                 Case 2
@@ -60,8 +60,8 @@ Partial Public Class MainForm
                     ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & gInstance & ";Initial Catalog=" & dbname
                 Case 4
                     ConnectionString = "user id=" & gSQLID & ";password=" & gSQLPW & ";Data Source=" & sqlserver & gInstance & ";Initial Catalog=" & gAlternateDB
-                ' After the four automatic tries fail, the user is prompted. pbindStatus is set
-                ' back to 1 and then incremented below, so the case 1 string is tried now and
+                ' After the four automatic tries fail, the user is prompted. connectionAttempt is
+                ' set back to 1 and then incremented below, so the case 1 string is tried now and
                 ' cases 2 to 4 follow on the next passes.
                 Case Else
                     'If dbname is used in first attempt than query the database for login.
@@ -76,7 +76,7 @@ Partial Public Class MainForm
                     ' "Cancelled" is the only way out of the loop without a connection. Any other
                     ' answer starts another round of attempts.
                     If rowdata = "Cancelled" Then connectionstatus = 2
-                    pbindStatus = 1
+                    connectionAttempt = 1
             End Select
 
 
@@ -95,9 +95,9 @@ Partial Public Class MainForm
 
                 End Try
 
-                ' This is skipped after a cancel, so pbindStatus is not advanced past the prompt
-                ' case.
-                pbindStatus += 1
+                ' This is skipped after a cancel, so connectionAttempt is not advanced past the
+                ' prompt case.
+                connectionAttempt += 1
 
             End If
 
@@ -122,13 +122,13 @@ Partial Public Class MainForm
             ' same ID with the same fields, so the last caller's server and database settings are
             ' the ones stored.
             manProv = GetObject("Winmgmts:root\cimv2\smsexpert")
-            classlocator = manProv.Get("FrameworkSettings").SpawnInstance_()
-            classlocator.ID = 1
-            classlocator.PrimaryServer = servername.ToUpper
-            classlocator.AlternateDB = dbname
-            classlocator.AlternateSQLID = gSQLID
-            classlocator.UseSQLSecurity = gUseSQL
-            classlocator.Put_()
+            settingsInstance = manProv.Get("FrameworkSettings").SpawnInstance_()
+            settingsInstance.ID = 1
+            settingsInstance.PrimaryServer = servername.ToUpper
+            settingsInstance.AlternateDB = dbname
+            settingsInstance.AlternateSQLID = gSQLID
+            settingsInstance.UseSQLSecurity = gUseSQL
+            settingsInstance.Put_()
 
             hasrows = True
             RowCounter = 0
@@ -241,7 +241,7 @@ Partial Public Class MainForm
 
                 'Query the database to find all objects created
 
-                Dim myalertcounter As Integer = 0
+                Dim objectCount As Integer = 0
                 ' Only names that exist come back from this lookup, so each DROP below targets an
                 ' object known to be present. The three WMI class names are not part of this
                 ' check.
@@ -285,7 +285,7 @@ Partial Public Class MainForm
 
                             End Select
 
-                            myalertcounter = myalertcounter + 1
+                            objectCount = objectCount + 1
 
                         End If
 
@@ -298,7 +298,7 @@ Partial Public Class MainForm
                 reader.Close()
                 'Query the objects found and delete those objects.
 
-                If myalertcounter > 0 Then
+                If objectCount > 0 Then
 
                     ' The tables are dropped first, then the views, then the procedures. No Try
                     ' surrounds these, so a failed drop leaves this method before the GroupMap row
@@ -344,7 +344,7 @@ Partial Public Class MainForm
                     command = New SqlClient.SqlCommand("Delete From GroupMap where GroupKey = " & CStr(tempclassid), connection)
                     command.ExecuteNonQuery()
 
-                Catch dropmepenot As Exception
+                Catch ex As Exception
 
                     WriteStatus("Error delete from GroupMap where GroupKey = " & CStr(tempclassid))
 
@@ -409,8 +409,8 @@ Partial Public Class MainForm
         Dim dbname As String
         Dim connectionstatus As Integer = 0
         Dim grpclass As String
-        Dim classlocator
-        Dim pbindStatus
+        Dim settingsInstance
+        Dim connectionAttempt
         Dim rowdata As String
         Dim sitecode As String
         Dim getSiteCode As Integer = 0
@@ -460,7 +460,7 @@ Partial Public Class MainForm
 
                 ' The box is filled only after a site code lookup has not failed.
                 ServerNameTextBox.Text = servername.ToUpper  'THIS IS AWAYS, ALWAYS THE PRIMARY SERVER ENTERED
-                '@WorkQueriesN1:ODBCMENU - GET DATABASE NAME
+                'GET DATABASE NAME
                 dbname = GetDBName(servername) 'Call common function GetDBName
 
                 ' This is the same database-name fallback as in CleanClass.
@@ -470,12 +470,12 @@ Partial Public Class MainForm
                 'In case the call to return the true primary server fails
                 If sqlserver = "Failure" Then sqlserver = servername
 
-                pbindStatus = 1
+                connectionAttempt = 1
                 ConnectionString = ""
 
                 Do Until connectionstatus <> 0
 
-                    Select Case pbindStatus
+                    Select Case connectionAttempt
                         Case 1
                             ConnectionString = "Data Source=" & sqlserver & gInstance & ";Integrated Security=SSPI;Initial Catalog=" & dbname
                         Case 2
@@ -495,7 +495,7 @@ Partial Public Class MainForm
 
                             If rowdata = "Cancelled" Then connectionstatus = 2
 
-                            pbindStatus = 1
+                            connectionAttempt = 1
 
                     End Select
 
@@ -513,7 +513,7 @@ Partial Public Class MainForm
 
                         End Try
 
-                        pbindStatus += 1
+                        connectionAttempt += 1
 
                     End If
 
@@ -533,13 +533,13 @@ Partial Public Class MainForm
 
                     Dim manProv
                     manProv = GetObject("Winmgmts:root\cimv2\smsexpert")
-                    classlocator = manProv.Get("FrameworkSettings").SpawnInstance_()
-                    classlocator.ID = 1
-                    classlocator.PrimaryServer = servername.ToUpper
-                    classlocator.AlternateDB = dbname
-                    classlocator.AlternateSQLID = gSQLID
-                    classlocator.UseSQLSecurity = gUseSQL
-                    classlocator.Put_()
+                    settingsInstance = manProv.Get("FrameworkSettings").SpawnInstance_()
+                    settingsInstance.ID = 1
+                    settingsInstance.PrimaryServer = servername.ToUpper
+                    settingsInstance.AlternateDB = dbname
+                    settingsInstance.AlternateSQLID = gSQLID
+                    settingsInstance.UseSQLSecurity = gUseSQL
+                    settingsInstance.Put_()
 
                     'FILL IN THE CHECKED LISTBOX CONTROL
                     CheckedListBox1.BeginUpdate()
