@@ -18,9 +18,9 @@ Partial Public Class MainForm
 		Dim WMIRow As Object
 		Dim WMIFrameworkSettings As Object
 		Dim rc As Integer
-		Dim WbemObjectPathIn As Object
+		Dim WbemNamespace As Object
 		Dim Buildn As String
-		Dim WbemObjectPathInx32 As Object
+		Dim WbemSettings As Object
 		'-----------
 		If gIsBeta = True Then
 			Buildn = BetaVerify("")
@@ -135,25 +135,25 @@ Partial Public Class MainForm
 					WMIFrameworkSettings.Delete_
 				Catch ex As Exception
 				End Try
-				WbemObjectPathIn = getobject("Winmgmts:root\cimv2\smsexpert")
-				WbemObjectPathInx32 = WbemObjectPathIn.Get()
-				WbemObjectPathInx32.Path_.Class = "FrameworkSettings"
-				WbemObjectPathInx32.Properties_.add("ID", wbemCimtypeUint32)
-				WbemObjectPathInx32.Properties_.add("PrimaryServer", wbemCimtypeString)
-				WbemObjectPathInx32.Properties_.add("AlternateDB", wbemCimtypeString)
-				WbemObjectPathInx32.Properties_.add("AlternateSQLID", wbemCimtypeString)
-				WbemObjectPathInx32.Properties_.add("UseSQLSecurity", wbemCimtypeBoolean)
+				WbemNamespace = getobject("Winmgmts:root\cimv2\smsexpert")
+				WbemSettings = WbemNamespace.Get()
+				WbemSettings.Path_.Class = "FrameworkSettings"
+				WbemSettings.Properties_.add("ID", wbemCimtypeUint32)
+				WbemSettings.Properties_.add("PrimaryServer", wbemCimtypeString)
+				WbemSettings.Properties_.add("AlternateDB", wbemCimtypeString)
+				WbemSettings.Properties_.add("AlternateSQLID", wbemCimtypeString)
+				WbemSettings.Properties_.add("UseSQLSecurity", wbemCimtypeBoolean)
 				' Marking ID as the key lets the default instance be found as id = 1.
-				WbemObjectPathInx32.Properties_("ID").Qualifiers_.add("key",True)
-				WbemObjectPathInx32.Put_
+				WbemSettings.Properties_("ID").Qualifiers_.add("key",True)
+				WbemSettings.Put_
 
-				WbemObjectPathInx32 = WbemObjectPathIn.Get("FrameworkSettings").SpawnInstance_
-				WbemObjectPathInx32.ID = 1 
-				WbemObjectPathInx32.PrimaryServer = "" 
-				WbemObjectPathInx32.AlternateDB = "" 
-				WbemObjectPathInx32.AlternateSQLID = "" 
-				WbemObjectPathInx32.UseSQLSecurity = false 
-				WbemObjectPathInx32.Put_
+				WbemSettings = WbemNamespace.Get("FrameworkSettings").SpawnInstance_
+				WbemSettings.ID = 1 
+				WbemSettings.PrimaryServer = "" 
+				WbemSettings.AlternateDB = "" 
+				WbemSettings.AlternateSQLID = "" 
+				WbemSettings.UseSQLSecurity = false 
+				WbemSettings.Put_
 			End Try
 		End If
 
